@@ -143,10 +143,10 @@ Public Class RallaLioTFTP
     Private Sub ServiceMessenger_ConfigUpdate() Handles ServiceMessenger.ConfigUpdate
         SendLogUpdate("Configuration update received from console.")
 
-        ' We re-load the App Settings which will also reload the AcctPlease settings
+        ' We re-load the App Settings: the TFTP settings, then the IO settings
         Me.AppSettings.LoadSettings(Global.RallaLio.TFTP.RalneNix.VBSettings.SettingsType.TFTPSettings)
         ' Both sections are reread, but only TFTPSettings feeds the rebuilt server below.
-        Me.AppSettings.LoadSettings(Global.RallaLio.TFTP.RalneNix.VBSettings.SettingsType.AcctPleaseSettings)
+        Me.AppSettings.LoadSettings(Global.RallaLio.TFTP.RalneNix.VBSettings.SettingsType.IOSettings)
 
         SendLogUpdate("Configuration update processing.  Restarting TFTP Server.")
         ' The running server is disposed before its replacement is built, since the new one may

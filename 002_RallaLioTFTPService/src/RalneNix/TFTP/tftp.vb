@@ -65,17 +65,17 @@ Namespace RalneNix.TFTP
                     Dim pkt As New Packet(dgram, ep)
                     Select Case pkt.OpCode
                         Case PacketTypes.RRQ
-                            Dim errpkt As New ERR_Packet(ErrorCodes.x04_IllegalTFTPoperation, "TFTP RRQ Session cannot accept RRQ Packets.", pkt.RemoteIPEndPoint)
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session cannot accept RRQ Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.WRQ
-                            Dim errpkt As New ERR_Packet(ErrorCodes.x04_IllegalTFTPoperation, "TFTP RRQ Session cannot accept WRQ Packets.", pkt.RemoteIPEndPoint)
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session cannot accept WRQ Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.DATA
-                            Dim errpkt As New ERR_Packet(ErrorCodes.x04_IllegalTFTPoperation, "TFTP RRQ Session cannot accept DATA Packets.", pkt.RemoteIPEndPoint)
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session cannot accept DATA Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
                             err_SessionEnded = True
                             Exit Do
@@ -93,12 +93,12 @@ Namespace RalneNix.TFTP
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.Invalid_OpCode
-                            Dim errpkt As New ERR_Packet(ErrorCodes.x04_IllegalTFTPoperation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
                             err_SessionEnded = True
                             Exit Do
                         Case Else
-                            Dim errpkt As New ERR_Packet(ErrorCodes.x04_IllegalTFTPoperation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
                             err_SessionEnded = True
                             Exit Do
@@ -193,12 +193,12 @@ Namespace RalneNix.TFTP
                     Dim pkt As New Packet(dgram, ep)
                     Select Case pkt.OpCode
                         Case PacketTypes.RRQ
-                            Dim errpkt As New ERR_Packet(ErrorCodes.x04_IllegalTFTPoperation, "TFTP WRQ Session cannot accept RRQ Packets.", pkt.RemoteIPEndPoint)
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP WRQ Session cannot accept RRQ Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.WRQ
-                            Dim errpkt As New ERR_Packet(ErrorCodes.x04_IllegalTFTPoperation, "TFTP WRQ Session cannot accept WRQ Packets.", pkt.RemoteIPEndPoint)
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP WRQ Session cannot accept WRQ Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
                             err_SessionEnded = True
                             Exit Do
@@ -217,7 +217,7 @@ Namespace RalneNix.TFTP
                                 End If
                             End If
                         Case PacketTypes.ACK
-                            Dim errpkt As New ERR_Packet(ErrorCodes.x04_IllegalTFTPoperation, "TFTP RRQ Session cannot accept ACK Packets.", pkt.RemoteIPEndPoint)
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session cannot accept ACK Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
                             err_SessionEnded = True
                             Exit Do
@@ -226,12 +226,12 @@ Namespace RalneNix.TFTP
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.Invalid_OpCode
-                            Dim errpkt As New ERR_Packet(ErrorCodes.x04_IllegalTFTPoperation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
                             err_SessionEnded = True
                             Exit Do
                         Case Else
-                            Dim errpkt As New ERR_Packet(ErrorCodes.x04_IllegalTFTPoperation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
                             err_SessionEnded = True
                             Exit Do
