@@ -8,6 +8,8 @@ Imports RallaLio.TFTP
 Namespace RalneNix.TFTP
     Public Class RRQSession
         Event EndSession(ByRef rrqsession As RRQSession)
+        Event ErrorReceived(ByRef rrqsession As RRQSession, ByVal errpacket As ERR_Packet)
+        Event ErrorSent(ByRef rrqsession As RRQSession, ByVal errpacket As ERR_Packet)
         Private tftp_LocalIPAddress As IPAddress = IPAddress.Parse("127.0.0.1")
         Private tftp_LocalPort As UShort = 0
         Private tftp_MaxTimeout As Integer = 10
@@ -52,7 +54,7 @@ Namespace RalneNix.TFTP
             udpc.Ttl = 1
             Dim fi As New FileInfo(tftp_FileName)
             Dim fs As FileStream = fi.Open(FileMode.Open, FileAccess.Read, FileShare.Read)
-            Dim tftp_transferblocks As UShort = Math.Ceiling(fi.Length / 512)
+            Dim tftp_transferblocks As UShort = fi.Length \ 512 + 1
             ReDim tftp_ACKReceived(1, tftp_transferblocks)
             tftp_ACKReceived(0, 0) = True
             tftp_ACKReceived(1, 0) = True
@@ -67,16 +69,19 @@ Namespace RalneNix.TFTP
                         Case PacketTypes.RRQ
                             Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session cannot accept RRQ Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.WRQ
                             Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session cannot accept WRQ Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.DATA
                             Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session cannot accept DATA Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.ACK
@@ -90,16 +95,19 @@ Namespace RalneNix.TFTP
                             End If
                         Case PacketTypes.ERR
                             Dim errpkt As New ERR_Packet(pkt.Datagram, pkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorReceived(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.Invalid_OpCode
                             Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                         Case Else
                             Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                     End Select
@@ -135,6 +143,8 @@ Namespace RalneNix.TFTP
     End Class
     Public Class WRQSession
         Event EndSession(ByRef wrqsession As WRQSession)
+        Event ErrorReceived(ByRef wrqsession As WRQSession, ByVal errpacket As ERR_Packet)
+        Event ErrorSent(ByRef wrqsession As WRQSession, ByVal errpacket As ERR_Packet)
         Private tftp_LocalIPAddress As IPAddress = IPAddress.Parse("127.0.0.1")
         Private tftp_LocalPort As UShort = 0
         Private tftp_RemoteIPAddress As IPAddress = IPAddress.Any
@@ -195,11 +205,13 @@ Namespace RalneNix.TFTP
                         Case PacketTypes.RRQ
                             Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP WRQ Session cannot accept RRQ Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.WRQ
                             Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP WRQ Session cannot accept WRQ Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.DATA
@@ -219,20 +231,24 @@ Namespace RalneNix.TFTP
                         Case PacketTypes.ACK
                             Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session cannot accept ACK Packets.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.ERR
                             Dim errpkt As New ERR_Packet(pkt.Datagram, pkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorReceived(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                         Case PacketTypes.Invalid_OpCode
                             Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                         Case Else
                             Dim errpkt As New ERR_Packet(ErrorCodes.Illegal_TFTP_Operation, "TFTP RRQ Session received unrecognized Packet Type.", pkt.RemoteIPEndPoint)
                             udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
                             err_SessionEnded = True
                             Exit Do
                     End Select
