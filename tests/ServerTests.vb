@@ -97,7 +97,7 @@ Public Class ServerTests
         AssertReported("WRQErrorSent 4")
     End Sub
 
-    <Fact> Public Sub PacketsThatAreNoRequestAtTheServerPort()
+    <Fact> Public Sub StrayAndMalformedPacketsAtTheServerPort()
         StartServer(True)
         Dim ep As New IPEndPoint(IPAddress.Loopback, st_Port)
         Using udpc As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
@@ -106,6 +106,8 @@ Public Class ServerTests
             AssertReported("ERRReceived 1")
             udpc.Send(New Byte() {0, 3, 0, 1}, 4, ep)
             Assert.Equal("ERR 4", Assert.Throws(Of IOException)(Sub() Receive(udpc, ep)).Message)
+            udpc.Send(New Byte() {0, 1, 65}, 3, ep)
+            Assert.Equal("ERR 1", Assert.Throws(Of IOException)(Sub() Receive(udpc, ep)).Message)
         End Using
         AssertReported("ERRSent 4")
     End Sub

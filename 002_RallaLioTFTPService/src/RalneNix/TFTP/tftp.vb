@@ -330,7 +330,7 @@ Namespace RalneNix.TFTP
         Public ReadOnly Property FileName() As String
             Get
                 Dim fname As String = ""
-                For i As Integer = 2 To p_Data.Length
+                For i As Integer = 2 To p_Data.Length - 1
                     If p_Data(i) = 0 Then
                         Exit For
                     Else
@@ -372,7 +372,7 @@ Namespace RalneNix.TFTP
         Public ReadOnly Property FileName() As String
             Get
                 Dim fname As String = ""
-                For i As Integer = 2 To p_Data.Length
+                For i As Integer = 2 To p_Data.Length - 1
                     If p_Data(i) = 0 Then
                         Exit For
                     Else
@@ -497,7 +497,7 @@ Namespace RalneNix.TFTP
         Public ReadOnly Property ErrorMessage() As String
             Get
                 Dim msg As String = ""
-                For i As Integer = 4 To p_Data.Length
+                For i As Integer = 4 To p_Data.Length - 1
                     If p_Data(i) = 0 Then
                         Exit For
                     Else
