@@ -48,6 +48,7 @@ Public Class ServerTests
         For Each size As Integer In {0, 700, 1024}
             Assert.Equal(PutFile("read" & size, size), ReadFile(st_Port, "read" & size))
         Next
+        Assert.Equal(PutFile("duplicated", 3000), ReadFile(st_Port, "duplicated", 2))
     End Sub
 
     <Fact> Public Sub WritesLandWholeAndOverwriteFollowsTheSetting()

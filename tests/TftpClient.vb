@@ -25,14 +25,19 @@ Module TftpClient
         Return dgram
     End Function
 
-    Public Function ReadFile(ByVal port As Integer, ByVal filename As String) As Byte()
+    ''' <summary>
+    ''' Each ACK goes out ackcopies times, as a network that duplicates packets would deliver it.
+    ''' </summary>
+    Public Function ReadFile(ByVal port As Integer, ByVal filename As String, Optional ByVal ackcopies As Integer = 1) As Byte()
         Dim data As New List(Of Byte)
         Dim ep As New IPEndPoint(IPAddress.Any, 0)
         Using udpc As UdpClient = Connect(port, 1, filename)
             Do
                 Dim dgram() As Byte = Receive(udpc, ep)
                 data.AddRange(dgram.Skip(4))
-                udpc.Send(New Byte() {0, 4, dgram(2), dgram(3)}, 4, ep)
+                For copy As Integer = 1 To ackcopies
+                    udpc.Send(New Byte() {0, 4, dgram(2), dgram(3)}, 4, ep)
+                Next
                 If dgram.Length < 516 Then Return data.ToArray()
             Loop
         End Using

@@ -87,7 +87,7 @@ Namespace RalneNix.TFTP
                         Case PacketTypes.ACK
                             If pkt.Datagram.Length >= 4 Then
                                 Dim ackpkt As New ACK_Packet(pkt.Datagram, pkt.RemoteIPEndPoint)
-                                If ackpkt.BlockNumber <= tftp_transferblocks Then
+                                If ackpkt.BlockNumber = transferblock Then
                                     tftp_ACKReceived(1, ackpkt.BlockNumber) = True
                                     If transferblock < tftp_transferblocks Then transferblock += 1
                                     retransmittilltime = DateTime.Now
