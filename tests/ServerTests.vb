@@ -98,6 +98,33 @@ Public Class ServerTests
         AssertReported("WRQErrorSent 4")
     End Sub
 
+    <Fact> Public Sub SessionsEndOnDisposeAndWhenTheClientFallsSilent()
+        PutFile("file", 1024)
+        StartServer(True)
+        Dim session As RRQSession = Nothing
+        AddHandler st_Server.RRQSessionStarted, Sub(s, m) session = s
+        Dim ep As New IPEndPoint(IPAddress.Any, 0)
+        Using reader As UdpClient = Connect(st_Port, 1, "file")
+            Receive(reader, ep)
+            Assert.True(SpinWait.SpinUntil(Function() session IsNot Nothing, 3000))
+            session.Dispose()
+            Assert.Throws(Of SocketException)(Sub() Receive(reader, ep))
+        End Using
+
+        ' Neither client answers: the reader's DATA and the writer's ACK are sent again, with a
+        ' longer wait each time, until the session gives up with an error.
+        For Each silent As UdpClient In {Connect(st_Port, 1, "file"), Connect(st_Port, 2, "new")}
+            silent.Client.ReceiveTimeout = 15000
+            Assert.Equal("ERR 0", Assert.Throws(Of IOException)(Sub()
+                                                                    For packet As Integer = 1 To 12
+                                                                        Receive(silent, ep)
+                                                                    Next
+                                                                End Sub).Message)
+            silent.Close()
+        Next
+        AssertReported("WRQErrorSent 0")
+    End Sub
+
     <Fact> Public Sub StrayAndMalformedPacketsAtTheServerPort()
         StartServer(True)
         Dim ep As New IPEndPoint(IPAddress.Loopback, st_Port)

@@ -33,6 +33,7 @@ Namespace RalneNix.TFTP
         Private Sub _Init()
             Dim th As New Threading.Thread(AddressOf _doSession)
             th.IsBackground = True
+            tftp_Thread = th
             th.Start()
         End Sub
         Public Sub Dispose()
@@ -51,7 +52,8 @@ Namespace RalneNix.TFTP
         Protected Overridable Sub _doSession()
             Dim err_SessionEnded As Boolean = False
             Dim udpc As New UdpClient(New IPEndPoint(tftp_LocalIPAddress, tftp_LocalPort))
-            udpc.Ttl = 1
+            udpc.Ttl = 32
+            Dim retransmittimeout As Integer = 1
             Dim fi As New FileInfo(tftp_FileName)
             Dim fs As FileStream = fi.Open(FileMode.Open, FileAccess.Read, FileShare.Read)
             Dim tftp_transferblocks As UShort = fi.Length \ 512 + 1
@@ -91,6 +93,7 @@ Namespace RalneNix.TFTP
                                     tftp_ACKReceived(1, ackpkt.BlockNumber) = True
                                     If transferblock < tftp_transferblocks Then transferblock += 1
                                     retransmittilltime = DateTime.Now
+                                    retransmittimeout = 1
                                 End If
                             End If
                         Case PacketTypes.ERR
@@ -115,7 +118,13 @@ Namespace RalneNix.TFTP
                     If err_SessionEnded = True Then Exit Do
                     If tftp_ACKReceived(1, tftp_transferblocks) = True Then Exit Do
                     If tftp_ACKReceived(1, transferblock) = False AndAlso (DateTime.Now >= retransmittilltime) Then
-                        If tftp_ACKReceived(0, transferblock) = True AndAlso udpc.Ttl < tftp_MaxTimeout Then udpc.Ttl += 1
+                        If tftp_ACKReceived(0, transferblock) = True AndAlso retransmittimeout >= tftp_MaxTimeout Then
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Undefined, "TFTP RRQ Session timed out.", New IPEndPoint(tftp_RemoteIPAddress, tftp_RemotePort))
+                            udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
+                            Exit Do
+                        End If
+                        If tftp_ACKReceived(0, transferblock) = True AndAlso retransmittimeout < tftp_MaxTimeout Then retransmittimeout += 1
                         Dim trfsize As Integer = 512
                         Dim startpos As Integer = (transferblock - 1) * 512
                         If (fi.Length - startpos) < trfsize Then
@@ -129,7 +138,7 @@ Namespace RalneNix.TFTP
                         Dim datapkt As New DATA_Packet(transferblock, datacontent, New IPEndPoint(tftp_RemoteIPAddress, tftp_RemotePort))
                         udpc.Send(datapkt.Datagram, datapkt.Datagram.Length, datapkt.RemoteIPEndPoint)
                         tftp_ACKReceived(0, transferblock) = True
-                        retransmittilltime = DateTime.Now.AddSeconds(udpc.Ttl)
+                        retransmittilltime = DateTime.Now.AddSeconds(retransmittimeout)
                     End If
                     System.Threading.Thread.Sleep(TimeSpan.FromTicks(10))
                 End If
@@ -147,6 +156,7 @@ Namespace RalneNix.TFTP
         Event ErrorSent(ByRef wrqsession As WRQSession, ByVal errpacket As ERR_Packet)
         Private tftp_LocalIPAddress As IPAddress = IPAddress.Parse("127.0.0.1")
         Private tftp_LocalPort As UShort = 0
+        Private tftp_MaxTimeout As Integer = 10
         Private tftp_RemoteIPAddress As IPAddress = IPAddress.Any
         Private tftp_RemotePort As UShort = 0
         Private tftp_Thread As Thread = Nothing
@@ -166,6 +176,7 @@ Namespace RalneNix.TFTP
         Private Sub _Init()
             Dim th As New Threading.Thread(AddressOf _doSession)
             th.IsBackground = True
+            tftp_Thread = th
             th.Start()
         End Sub
         Public Sub Dispose()
@@ -196,6 +207,8 @@ Namespace RalneNix.TFTP
             If BitConverter.IsLittleEndian Then Array.Reverse(tftp_lastblock)
             Dim ackpkt As New ACK_Packet(PacketTypes.ACK, tftp_lastblock, New IPEndPoint(tftp_RemoteIPAddress, tftp_RemotePort))
             udpc.Send(ackpkt.Datagram, ackpkt.Datagram.Length, ackpkt.RemoteIPEndPoint)
+            Dim retransmittimeout As Integer = 1
+            Dim retransmittilltime As DateTime = DateTime.Now.AddSeconds(retransmittimeout)
             Do
                 If udpc.Available() > 0 Then
                     Dim ep As New IPEndPoint(tftp_RemoteIPAddress, tftp_RemotePort)
@@ -224,6 +237,9 @@ Namespace RalneNix.TFTP
                                     If BitConverter.IsLittleEndian Then Array.Reverse(ack_message)
                                     Dim dataackpkt As New ACK_Packet(PacketTypes.ACK, ack_message, datapkt.RemoteIPEndPoint)
                                     udpc.Send(dataackpkt.Datagram, dataackpkt.Datagram.Length, dataackpkt.RemoteIPEndPoint)
+                                    ackpkt = dataackpkt
+                                    retransmittimeout = 1
+                                    retransmittilltime = DateTime.Now.AddSeconds(retransmittimeout)
                                     If datapkt.DataContent.Length < 512 Then err_SessionEnded = True
                                     If err_SessionEnded = True Then Exit Do
                                 End If
@@ -254,6 +270,17 @@ Namespace RalneNix.TFTP
                     End Select
                 Else
                     If err_SessionEnded = True Then Exit Do
+                    If DateTime.Now >= retransmittilltime Then
+                        If retransmittimeout >= tftp_MaxTimeout Then
+                            Dim errpkt As New ERR_Packet(ErrorCodes.Undefined, "TFTP WRQ Session timed out.", ackpkt.RemoteIPEndPoint)
+                            udpc.Send(errpkt.Datagram, errpkt.Datagram.Length, errpkt.RemoteIPEndPoint)
+                            RaiseEvent ErrorSent(Me, errpkt)
+                            Exit Do
+                        End If
+                        retransmittimeout += 1
+                        udpc.Send(ackpkt.Datagram, ackpkt.Datagram.Length, ackpkt.RemoteIPEndPoint)
+                        retransmittilltime = DateTime.Now.AddSeconds(retransmittimeout)
+                    End If
                     System.Threading.Thread.Sleep(TimeSpan.FromTicks(10))
                 End If
             Loop
