@@ -10,7 +10,7 @@ Public Class RallaLioTFTP
     ''' </summary>
     Private WithEvents tftp_Server As RalneNix.TFTP.Server
     ''' <summary>
-    ''' While this is Nothing or disposed, SendLogUpdate cannot deliver and ConfigUpdate cannot
+    ''' While this is Nothing, SendLogUpdate fails; while it is disposed, ConfigUpdate cannot
     ''' arrive. OnStart creates it and OnContinue recreates it.
     ''' </summary>
     Private WithEvents ServiceMessenger As Global.RallaLio.TFTP.RalneNix.UDP.ServiceMessenger.Client
@@ -99,6 +99,7 @@ Public Class RallaLioTFTP
 
     Protected Overrides Function OnPowerEvent(ByVal powerStatus As System.ServiceProcess.PowerBroadcastStatus) As Boolean
         'We're ignoring power events.
+        Return True
     End Function
 
     ''' <summary>
@@ -159,9 +160,8 @@ Public Class RallaLioTFTP
     Private Sub SendLogUpdate(ByVal logtext As String)
         Dim logmessage As String
 
-        ' Produces "[MM-dd-yyyy hh:mm:ss]", a line break, then the text. hh is 12-hour with no
-        ' AM/PM, so 14:05:09 shows as 02:05:09.
-        logmessage = "[" & Format(Date.Now, "MM-dd-yyyy hh:mm:ss") & "]" & ControlChars.NewLine & logtext
+        ' Produces "[MM-dd-yyyy HH:mm:ss]" with a 24-hour clock, a line break, then the text.
+        logmessage = "[" & Format(Date.Now, "MM-dd-yyyy HH:mm:ss") & "]" & ControlChars.NewLine & logtext
         ' Fails with a null reference if ServiceMessenger is Nothing, which is why each entry
         ' point creates it before logging.
         ServiceMessenger.Send_LogUpdate(logmessage)

@@ -19,7 +19,7 @@ Public Class LogWriter
         ' Appending keeps the day's earlier entries, and the date in the name starts a new file
         ' each day.
         With My.Computer.FileSystem.OpenTextFileWriter(lw_Directory & "\" & lw_File & "_" & Format(Date.Now, ".MM-dd-yyyy") & ".log", True)
-            .WriteLine("[" & Format(Date.Now, "hh:mm:ss") & "]   " & vbCrLf & vbTab & vbTab & text & vbCrLf & vbCrLf)
+            .WriteLine("[" & Format(Date.Now, "HH:mm:ss") & "]   " & vbCrLf & vbTab & vbTab & text & vbCrLf & vbCrLf)
             .Close()
             .Dispose()
         End With

@@ -63,39 +63,45 @@ Namespace RalneNix.VBSettings
             Dim ss As Stream = File.Open(as_BaseDirectory & "\" & Settings_FileName(settingstype), FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
             Dim sf As New SoapFormatter()
 
-            If settingstype = SettingsType.IOSettings Then
-                ' The folder, file name and type are passed down so the saved file records where
-                ' it was written.
-                IOSettings = New _IOSettings(as_BaseDirectory, Settings_FileName(settingstype), settingstype)
-                IOSettings.DataDirectory = as_BaseDirectory & "\Data"
-                IOSettings.LogDirectory = as_BaseDirectory & "\Log"
-                If Directory.Exists(IOSettings.DataDirectory) = False Then Directory.CreateDirectory(IOSettings.DataDirectory)
-                If Directory.Exists(IOSettings.LogDirectory) = False Then Directory.CreateDirectory(IOSettings.LogDirectory)
+            Try
+                If settingstype = SettingsType.IOSettings Then
+                    ' The folder, file name and type are passed down so the saved file records where
+                    ' it was written.
+                    IOSettings = New _IOSettings(as_BaseDirectory, Settings_FileName(settingstype), settingstype)
+                    IOSettings.DataDirectory = as_BaseDirectory & "\Data"
+                    IOSettings.LogDirectory = as_BaseDirectory & "\Log"
+                    If Directory.Exists(IOSettings.DataDirectory) = False Then Directory.CreateDirectory(IOSettings.DataDirectory)
+                    If Directory.Exists(IOSettings.LogDirectory) = False Then Directory.CreateDirectory(IOSettings.LogDirectory)
 
-                sf.Serialize(ss, IOSettings)
-                If Directory.Exists(IOSettings.DataDirectory) = False Then Directory.CreateDirectory(IOSettings.DataDirectory)
-                If Directory.Exists(IOSettings.LogDirectory) = False Then Directory.CreateDirectory(IOSettings.LogDirectory)
-            ElseIf settingstype = SettingsType.TFTPSettings Then
-                TFTPSettings = New _TFTPSettings(as_BaseDirectory, Settings_FileName(settingstype), settingstype)
-                TFTPSettings.ServerDirectory = as_BaseDirectory & "\ServerStorage"
-                ' The first address the local host resolves to. If the lookup returns no
-                ' addresses, this index throws.
-                TFTPSettings.ServerIP = Dns.GetHostEntry(Dns.GetHostName).AddressList(0)
-                ' 69 is the well-known TFTP port.
-                TFTPSettings.ServerPort = 69
-                TFTPSettings.ServerOverwrite = True
-                TFTPSettings.IPSecurity = _TFTPSettings.IPSecurity_Levels.AcceptAllBut
-                ' The allowed list starts with one entry, loopback.
-                Dim LOCAL(0) As IPAddress
-                TFTPSettings.IPAllowed = LOCAL
-                TFTPSettings.IPAllowed(0) = IPAddress.Parse("127.0.0.1")
-                ' The deny list defaults to Nothing, not an empty array, so readers must check for
-                ' Nothing.
-                TFTPSettings.IPDenied = Nothing
+                    sf.Serialize(ss, IOSettings)
+                    If Directory.Exists(IOSettings.DataDirectory) = False Then Directory.CreateDirectory(IOSettings.DataDirectory)
+                    If Directory.Exists(IOSettings.LogDirectory) = False Then Directory.CreateDirectory(IOSettings.LogDirectory)
+                ElseIf settingstype = SettingsType.TFTPSettings Then
+                    TFTPSettings = New _TFTPSettings(as_BaseDirectory, Settings_FileName(settingstype), settingstype)
+                    TFTPSettings.ServerDirectory = as_BaseDirectory & "\ServerStorage"
+                    ' The first address the local host resolves to. If the lookup returns no
+                    ' addresses, this index throws.
+                    TFTPSettings.ServerIP = Dns.GetHostEntry(Dns.GetHostName).AddressList(0)
+                    ' 69 is the well-known TFTP port.
+                    TFTPSettings.ServerPort = 69
+                    TFTPSettings.ServerOverwrite = True
+                    TFTPSettings.IPSecurity = _TFTPSettings.IPSecurity_Levels.AcceptAllBut
+                    ' The allowed list starts with one entry, loopback.
+                    Dim LOCAL(0) As IPAddress
+                    TFTPSettings.IPAllowed = LOCAL
+                    TFTPSettings.IPAllowed(0) = IPAddress.Parse("127.0.0.1")
+                    ' The deny list defaults to Nothing, not an empty array, so readers must check for
+                    ' Nothing.
+                    TFTPSettings.IPDenied = Nothing
 
-                sf.Serialize(ss, TFTPSettings)
-                If Directory.Exists(TFTPSettings.ServerDirectory) = False Then Directory.CreateDirectory(TFTPSettings.ServerDirectory)
-            End If
+                    sf.Serialize(ss, TFTPSettings)
+                    If Directory.Exists(TFTPSettings.ServerDirectory) = False Then Directory.CreateDirectory(TFTPSettings.ServerDirectory)
+                End If
+            Catch
+                ss.Close()
+                File.Delete(as_BaseDirectory & "\" & Settings_FileName(settingstype))
+                Throw
+            End Try
 
             ss.Close()
             ss.Dispose()
@@ -111,19 +117,21 @@ Namespace RalneNix.VBSettings
             Dim ss As Stream = File.Open(as_BaseDirectory & "\" & Settings_FileName(settingstype), FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim sf As New SoapFormatter()
 
-            If settingstype = SettingsType.IOSettings Then
-                IOSettings = CType(sf.Deserialize(ss), _IOSettings)
-                ' Folders are recreated on every load. The paths come from the file and may differ
-                ' from the defaults.
-                If Directory.Exists(IOSettings.DataDirectory) = False Then Directory.CreateDirectory(IOSettings.DataDirectory)
-                If Directory.Exists(IOSettings.LogDirectory) = False Then Directory.CreateDirectory(IOSettings.LogDirectory)
-            ElseIf settingstype = SettingsType.TFTPSettings Then
-                TFTPSettings = CType(sf.Deserialize(ss), _TFTPSettings)
-                If Directory.Exists(TFTPSettings.ServerDirectory) = False Then Directory.CreateDirectory(TFTPSettings.ServerDirectory)
-            End If
-
-            ss.Close()
-            ss.Dispose()
+            Try
+                If settingstype = SettingsType.IOSettings Then
+                    IOSettings = CType(sf.Deserialize(ss), _IOSettings)
+                    ' Folders are recreated on every load. The paths come from the file and may differ
+                    ' from the defaults.
+                    If Directory.Exists(IOSettings.DataDirectory) = False Then Directory.CreateDirectory(IOSettings.DataDirectory)
+                    If Directory.Exists(IOSettings.LogDirectory) = False Then Directory.CreateDirectory(IOSettings.LogDirectory)
+                ElseIf settingstype = SettingsType.TFTPSettings Then
+                    TFTPSettings = CType(sf.Deserialize(ss), _TFTPSettings)
+                    If Directory.Exists(TFTPSettings.ServerDirectory) = False Then Directory.CreateDirectory(TFTPSettings.ServerDirectory)
+                End If
+            Finally
+                ss.Close()
+                ss.Dispose()
+            End Try
         End Sub
         Public Sub SaveSettings(ByVal settingstype As SettingsType)
             Dim ss As Stream = File.Open(as_BaseDirectory & "\" & Settings_FileName(settingstype), FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
