@@ -124,7 +124,7 @@ Namespace RalneNix.TFTP
                             RaiseEvent ErrorSent(Me, errpkt)
                             Exit Do
                         End If
-                        If tftp_ACKReceived(0, transferblock) = True AndAlso retransmittimeout < tftp_MaxTimeout Then retransmittimeout += 1
+                        If tftp_ACKReceived(0, transferblock) = True Then retransmittimeout += 1
                         Dim trfsize As Integer = 512
                         Dim startpos As Integer = (transferblock - 1) * 512
                         If (fi.Length - startpos) < trfsize Then
