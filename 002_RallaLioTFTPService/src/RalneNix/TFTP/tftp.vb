@@ -31,10 +31,9 @@ Namespace RalneNix.TFTP
             _Init()
         End Sub
         Private Sub _Init()
-            Dim th As New Threading.Thread(AddressOf _doSession)
-            th.IsBackground = True
-            tftp_Thread = th
-            th.Start()
+            tftp_Thread = New Thread(AddressOf _doSession)
+            tftp_Thread.IsBackground = True
+            tftp_Thread.Start()
         End Sub
         Public Sub Dispose()
             If (tftp_Thread IsNot Nothing) AndAlso (tftp_Thread.IsAlive = True) Then
@@ -174,10 +173,9 @@ Namespace RalneNix.TFTP
             _Init()
         End Sub
         Private Sub _Init()
-            Dim th As New Threading.Thread(AddressOf _doSession)
-            th.IsBackground = True
-            tftp_Thread = th
-            th.Start()
+            tftp_Thread = New Thread(AddressOf _doSession)
+            tftp_Thread.IsBackground = True
+            tftp_Thread.Start()
         End Sub
         Public Sub Dispose()
             If (tftp_Thread IsNot Nothing) AndAlso (tftp_Thread.IsAlive = True) Then
