@@ -50,8 +50,7 @@ Namespace RalneNix.VBSettings
         End Sub
 
         Public Sub DefaultSettings(ByVal settingstype As SettingsType)
-            Dim applicationpath As String = as_BaseDirectory & "\" & Settings_FileName(settingstype)
-            Dim FIL As New FileInfo(applicationpath)
+            Dim FIL As New FileInfo(as_BaseDirectory & "\" & Settings_FileName(settingstype))
             If FIL.Exists = True Then
                 FIL.Delete()
             End If
@@ -87,9 +86,7 @@ Namespace RalneNix.VBSettings
                     TFTPSettings.ServerOverwrite = True
                     TFTPSettings.IPSecurity = _TFTPSettings.IPSecurity_Levels.AcceptAllBut
                     ' The allowed list starts with one entry, loopback.
-                    Dim LOCAL(0) As IPAddress
-                    TFTPSettings.IPAllowed = LOCAL
-                    TFTPSettings.IPAllowed(0) = IPAddress.Parse("127.0.0.1")
+                    TFTPSettings.IPAllowed = New IPAddress() {IPAddress.Parse("127.0.0.1")}
                     ' The deny list defaults to Nothing, not an empty array, so readers must check for
                     ' Nothing.
                     TFTPSettings.IPDenied = Nothing
