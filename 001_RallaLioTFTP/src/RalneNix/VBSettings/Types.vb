@@ -85,7 +85,8 @@ Namespace RalneNix.VBSettings
                     TFTPSettings.ServerPort = 69
                     TFTPSettings.ServerOverwrite = True
                     TFTPSettings.IPSecurity = _TFTPSettings.IPSecurity_Levels.AcceptAllBut
-                    ' The allowed list starts with one entry, loopback.
+                    ' The allowed list starts with one entry, loopback. It is parsed, since the shared
+                    ' IPAddress.Loopback cannot be serialized.
                     TFTPSettings.IPAllowed = New IPAddress() {IPAddress.Parse("127.0.0.1")}
                     ' The deny list defaults to Nothing, not an empty array, so readers must check for
                     ' Nothing.

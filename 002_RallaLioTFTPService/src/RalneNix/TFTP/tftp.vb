@@ -10,7 +10,7 @@ Namespace RalneNix.TFTP
         Event EndSession(ByRef rrqsession As RRQSession)
         Event ErrorReceived(ByRef rrqsession As RRQSession, ByVal errpacket As ERR_Packet)
         Event ErrorSent(ByRef rrqsession As RRQSession, ByVal errpacket As ERR_Packet)
-        Private tftp_LocalIPAddress As IPAddress = IPAddress.Parse("127.0.0.1")
+        Private tftp_LocalIPAddress As IPAddress = IPAddress.Loopback
         Private tftp_LocalPort As UShort = 0
         Private tftp_MaxTimeout As Integer = 10
         Private tftp_RemoteIPAddress As IPAddress = IPAddress.Any
@@ -153,7 +153,7 @@ Namespace RalneNix.TFTP
         Event EndSession(ByRef wrqsession As WRQSession)
         Event ErrorReceived(ByRef wrqsession As WRQSession, ByVal errpacket As ERR_Packet)
         Event ErrorSent(ByRef wrqsession As WRQSession, ByVal errpacket As ERR_Packet)
-        Private tftp_LocalIPAddress As IPAddress = IPAddress.Parse("127.0.0.1")
+        Private tftp_LocalIPAddress As IPAddress = IPAddress.Loopback
         Private tftp_LocalPort As UShort = 0
         Private tftp_MaxTimeout As Integer = 10
         Private tftp_RemoteIPAddress As IPAddress = IPAddress.Any
