@@ -1,9 +1,9 @@
 Namespace Debugging
 Public Class LogWriter
     ''' <summary>
-    ''' Same line break and two-tab indent that Write puts before each entry's text.
+    ''' The line break and two-tab indent that Write puts before each entry's text.
     ''' </summary>
-    Public Const Log_Newline As String = "" & vbCrLf & vbTab & vbTab
+    Public Const Log_Newline As String = vbCrLf & vbTab & vbTab
     Dim lw_Directory As String
     Dim lw_File As String
 
@@ -19,7 +19,7 @@ Public Class LogWriter
         ' Appending keeps the day's earlier entries, and the date in the name starts a new file
         ' each day.
         With My.Computer.FileSystem.OpenTextFileWriter(lw_Directory & "\" & lw_File & "_" & Format(Date.Now, ".MM-dd-yyyy") & ".log", True)
-            .WriteLine("[" & Format(Date.Now, "HH:mm:ss") & "]   " & vbCrLf & vbTab & vbTab & text & vbCrLf & vbCrLf)
+            .WriteLine("[" & Format(Date.Now, "HH:mm:ss") & "]   " & Log_Newline & text & vbCrLf & vbCrLf)
             .Close()
             .Dispose()
         End With
