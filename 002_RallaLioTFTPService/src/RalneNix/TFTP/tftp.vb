@@ -304,7 +304,7 @@ Namespace RalneNix.TFTP
                     tmp(0) = p_Data(0)
                     tmp(1) = p_Data(1)
                     If BitConverter.IsLittleEndian Then Array.Reverse(tmp)
-                    If (BitConverter.ToUInt16(tmp, 0) >= 1) And (BitConverter.ToUInt16(tmp, 0) <= 5) Then
+                    If (BitConverter.ToUInt16(tmp, 0) >= PacketTypes.RRQ) And (BitConverter.ToUInt16(tmp, 0) <= PacketTypes.ERR) Then
                         Return CType(BitConverter.ToUInt16(tmp, 0), PacketTypes)
                     Else
                         Return PacketTypes.Invalid_OpCode
@@ -314,7 +314,7 @@ Namespace RalneNix.TFTP
                 End If
             End Get
             Set(ByVal value As PacketTypes)
-                If (value >= 1) AndAlso (value <= 5) AndAlso (p_Data.Length >= 2) Then
+                If (value >= PacketTypes.RRQ) AndAlso (value <= PacketTypes.ERR) AndAlso (p_Data.Length >= 2) Then
                     Dim tmp() As Byte = BitConverter.GetBytes(value)
                     If BitConverter.IsLittleEndian Then Array.Reverse(tmp)
                     p_Data(0) = tmp(0)
